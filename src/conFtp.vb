@@ -99,14 +99,19 @@ Public Class conFtp
             Optional ByVal blnBinalyMode As Boolean = False) As Boolean
 
         Dim blnRet As Boolean = False
+        Dim strServerPath As String = m_strServerPath
+        Dim strLocalPath As String = m_strLocalPath
 
-        ' The stored paths get a trailing separator plus the file name, e.g. server path "/pub"
-        ' and name "a.txt" give "/pub/a.txt", local "C:\in" gives "C:\in\a.txt".
+        ' For this transfer the stored paths get a trailing separator plus the file name, e.g. server
+        ' path "/pub" and name "a.txt" give "/pub/a.txt", local "C:\in" gives "C:\in\a.txt"; the
+        ' stored folders are put back afterwards.
         m_strServerPath = mfnc_strAddSlash(m_strServerPath, True) & strFileName
         m_strLocalPath = mfnc_strAddYen(m_strLocalPath, True) & strFileName
         m_blnBinalyMode = blnBinalyMode
 
         blnRet = mfnc_blnGetFile()
+        m_strServerPath = strServerPath
+        m_strLocalPath = strLocalPath
 
         Return blnRet
     End Function
@@ -211,7 +216,7 @@ Public Class conFtp
 
             If m_strServer.Length > 0 And m_strUserName.Length > 0 And m_strPassword.Length > 0 Then
                 If m_strServerPath.Length > 0 And m_strLocalPath.Length > 0 Then
-                    Dim ftpUri As New Uri("ftp://" & mfnc_strAddSlash(m_strServer, False) & m_strServerPath)
+                    Dim ftpUri As New Uri("ftp://" & mfnc_strAddSlash(m_strServer, False) & If(m_strServerPath.StartsWith("/"), "", "/") & m_strServerPath)
 
                     Dim ftpReq As FtpWebRequest
                     ftpReq = CType(WebRequest.Create(ftpUri), FtpWebRequest)
@@ -225,34 +230,35 @@ Public Class conFtp
                     'パッシブ モードを使用しない
                     ftpReq.UsePassive = False
                     'FTPサーバーの応答を取得
-                    Dim ftpResp As FtpWebResponse = CType(ftpReq.GetResponse(), FtpWebResponse)
+                    Using ftpResp As FtpWebResponse = CType(ftpReq.GetResponse(), FtpWebResponse)
 
-                    'ダウンロード·ファイルのストリームを取得
-                    Dim resStream As Stream = ftpResp.GetResponseStream()
+                        'ダウンロード·ファイルのストリームを取得
+                        Using resStream As Stream = ftpResp.GetResponseStream()
 
-                    ' FileMode.Create overwrites an existing local file of the same name.
-                    Dim fs As New FileStream(m_strLocalPath, FileMode.Create, FileAccess.Write)
-                    ' Copies in 1024-byte chunks; Read returns 0 only at end of stream, which ends
-                    ' the loop.
-                    Dim inBuf As Byte() = New Byte(1023) {}
-                    Dim inLen As Integer
+                            ' FileMode.Create overwrites an existing local file of the same name.
+                            Using fs As New FileStream(m_strLocalPath, FileMode.Create, FileAccess.Write)
+                                ' Copies in 1024-byte chunks; Read returns 0 only at end of stream, which ends
+                                ' the loop.
+                                Dim inBuf As Byte() = New Byte(1023) {}
+                                Dim inLen As Integer
 
-                    While True
-                        'サーバから受信するデータを読み込む
-                        inLen = resStream.Read(inBuf, 0, inBuf.Length)
-                        If inLen = 0 Then
-                            Exit While
-                        End If
-                        'ファイルに書き込む
-                        fs.Write(inBuf, 0, inLen)
-                    End While
-                    ' Everything in the Try, including a malformed URI or an unwritable local
-                    ' path, ends in the Catch with the failure message and False.
-                    fs.Close()
+                                While True
+                                    'サーバから受信するデータを読み込む
+                                    inLen = resStream.Read(inBuf, 0, inBuf.Length)
+                                    If inLen = 0 Then
+                                        Exit While
+                                    End If
+                                    'ファイルに書き込む
+                                    fs.Write(inBuf, 0, inLen)
+                                End While
+                                ' Everything in the Try, including a malformed URI or an unwritable local
+                                ' path, ends in the Catch with the failure message and False; the Using blocks
+                                ' close what is open on the way.
+                            End Using
 
-                    'すべての接続を閉じる
-                    resStream.Close()
-                    ftpResp.Close()
+                            'すべての接続を閉じる
+                        End Using
+                    End Using
 
                     ' Success is reported only after the whole stream has been written and closed.
                     Me.Items.Add("ＦＴＰ接続状況：ダウンロード成功 (" & m_strLocalPath & ")")
@@ -279,12 +285,16 @@ Public Class conFtp
             Optional ByVal blnBinalyMode As Boolean = False) As Boolean
 
         Dim blnRet As Boolean = False
+        Dim strServerPath As String = m_strServerPath
+        Dim strLocalPath As String = m_strLocalPath
 
         m_strServerPath = mfnc_strAddSlash(m_strServerPath, True) & strFileName
         m_strLocalPath = mfnc_strAddYen(m_strLocalPath, True) & strFileName
         m_blnBinalyMode = blnBinalyMode
 
         blnRet = mfnc_blnPutFile()
+        m_strServerPath = strServerPath
+        m_strLocalPath = strLocalPath
 
         Return blnRet
     End Function
@@ -387,7 +397,7 @@ Public Class conFtp
 
             If m_strServer.Length > 0 And m_strUserName.Length > 0 And m_strPassword.Length > 0 Then
                 If m_strServerPath.Length > 0 And m_strLocalPath.Length > 0 Then
-                    Dim ftpUri As New Uri("ftp://" & mfnc_strAddSlash(m_strServer, False) & m_strServerPath)
+                    Dim ftpUri As New Uri("ftp://" & mfnc_strAddSlash(m_strServer, False) & If(m_strServerPath.StartsWith("/"), "", "/") & m_strServerPath)
 
                     'アップロードファイルのFtpWebRequestオブジェクトを作成
                     Dim ftpReq As FtpWebRequest
@@ -402,29 +412,29 @@ Public Class conFtp
                     'パッシブ モードを使用しない
                     ftpReq.UsePassive = False
 
-                    'サーバーのデータストリームを取得
-                    Dim reqStream As Stream = ftpReq.GetRequestStream()
-
                     ' FileMode.Open throws if the local file is missing, which is reported as an
-                    ' upload failure.
-                    Dim fs As New FileStream(m_strLocalPath, FileMode.Open, FileAccess.Read)
-                    Dim outBuf As Byte() = New Byte(1023) {}
-                    Dim outLen As Integer
+                    ' upload failure before the server is asked to store anything.
+                    Using fs As New FileStream(m_strLocalPath, FileMode.Open, FileAccess.Read)
 
-                    While True
-                        'アップロード·ファイルを読み込む
-                        outLen = fs.Read(outBuf, 0, outBuf.Length)
-                        If outLen = 0 Then
-                            Exit While
-                        End If
-                        'サーバーのデータストリームに書き込む
-                        reqStream.Write(outBuf, 0, outLen)
-                    End While
-                    fs.Close()
+                        'サーバーのデータストリームを取得
+                        Using reqStream As Stream = ftpReq.GetRequestStream()
+                            Dim outBuf As Byte() = New Byte(1023) {}
+                            Dim outLen As Integer
 
-                    ' The request stream has to be closed before GetResponse, because closing it
-                    ' completes the upload and lets the server send its final reply.
-                    reqStream.Close()
+                            While True
+                                'アップロード·ファイルを読み込む
+                                outLen = fs.Read(outBuf, 0, outBuf.Length)
+                                If outLen = 0 Then
+                                    Exit While
+                                End If
+                                'サーバーのデータストリームに書き込む
+                                reqStream.Write(outBuf, 0, outLen)
+                            End While
+
+                            ' The request stream has to be closed before GetResponse, because closing it
+                            ' completes the upload and lets the server send its final reply.
+                        End Using
+                    End Using
 
                     'FTPサーバーからの応答を取得する
                     Dim ftpResp As FtpWebResponse = CType(ftpReq.GetResponse(), FtpWebResponse)

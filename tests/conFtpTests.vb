@@ -88,7 +88,6 @@ Public Class conFtpTests
     <Fact>
     Public Sub Properties_TransferByFileNameJoinsTrimmedSettings()
         Directory.CreateDirectory(Path.Combine(m_srv.ServerRoot, "pub"))
-        File.WriteAllBytes(Path.Combine(m_srv.ServerRoot, "pub", "prop.bin"), m_bytes)
         Dim strFolder As String = Path.Combine(m_srv.LocalRoot, "props")
         Directory.CreateDirectory(strFolder)
         Using bar As New conFtp()
@@ -97,9 +96,18 @@ Public Class conFtpTests
             bar.Password = " " & FtpServer.Pass & " "
             bar.ServerPath = "/pub"
             bar.LocalPath = strFolder
-            Assert.True(bar.gfnc_blnGetFile("prop.bin", True))
+            ' Each call joins its own file name to the same stored folders.
+            For Each strName As String In {"prop1.bin", "prop2.bin"}
+                File.WriteAllBytes(Path.Combine(m_srv.ServerRoot, "pub", strName), m_bytes)
+                Assert.True(bar.gfnc_blnGetFile(strName, True))
+                Assert.Equal(m_bytes, File.ReadAllBytes(Path.Combine(strFolder, strName)))
+            Next
+            For Each strName As String In {"prop3.bin", "prop4.bin"}
+                File.WriteAllBytes(Path.Combine(strFolder, strName), m_bytes)
+                Assert.True(bar.gfnc_blnPutFile(strName, True))
+                Assert.Equal(m_bytes, File.ReadAllBytes(Path.Combine(m_srv.ServerRoot, "pub", strName)))
+            Next
         End Using
-        Assert.Equal(m_bytes, File.ReadAllBytes(Path.Combine(strFolder, "prop.bin")))
     End Sub
 
     <Fact>
@@ -123,6 +131,7 @@ Public Class conFtpTests
             Assert.Equal("ＦＴＰ接続状況：アップロード失敗 (" & strLocal & ")", Status(bar))
         End Using
         Assert.False(File.Exists(strLocal))
+        Assert.False(File.Exists(Path.Combine(m_srv.ServerRoot, "missing.bin")))
     End Sub
 
     <Fact>
