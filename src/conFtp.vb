@@ -172,7 +172,6 @@ Public Class conFtp
             Optional ByVal blnBinalyMode As Boolean = False) As Boolean
 
         Dim blnRet As Boolean = False
-        Dim strLocalFolder As String = ""
 
         ' Full paths are taken as given: no separator is added and no trimming is done.
         m_strServerPath = strServerFileName
@@ -192,7 +191,6 @@ Public Class conFtp
             Optional ByVal blnBinalyMode As Boolean = False) As Boolean
 
         Dim blnRet As Boolean = False
-        Dim strLocalFolder As String = ""
 
         m_strServer = strServer
         m_strUserName = strUserName
@@ -353,7 +351,6 @@ Public Class conFtp
             Optional ByVal blnBinalyMode As Boolean = False) As Boolean
 
         Dim blnRet As Boolean = False
-        Dim strLocalFolder As String = ""
 
         m_strServerPath = strServerFileName
         m_strLocalPath = strLocalFileName
@@ -372,7 +369,6 @@ Public Class conFtp
             Optional ByVal blnBinalyMode As Boolean = False) As Boolean
 
         Dim blnRet As Boolean = False
-        Dim strLocalFolder As String = ""
 
         m_strServer = strServer
         m_strUserName = strUserName
@@ -389,7 +385,6 @@ Public Class conFtp
     Private Function mfnc_blnPutFile() As Boolean
 
         Dim blnRet As Boolean = False
-        Dim client As New System.Net.WebClient()
 
         Try
 
